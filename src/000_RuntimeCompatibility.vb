@@ -1,0 +1,3 @@
+Imports System.Security
+<Assembly: AllowPartiallyTrustedCallers()>
+<Assembly: CLSCompliant(True)>
