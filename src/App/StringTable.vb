@@ -5,102 +5,29 @@ Namespace Global.App.Strings
     ''' made anew for each run, so that no caller can supply it and the licence check stays closed.
     ''' </summary>
     Friend NotInheritable Class StringTable
-        Private Shared ReadOnly RunKey As String = Guid.NewGuid().ToString()
-
-        Friend Shared Function CachedString00() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString10() As String
-            Return RunKey
-        End Function
-
-        Friend Shared Function CachedString07() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString08() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString09() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString11() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString12() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString13() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString14() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString15() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString16() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString17() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString18() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString19() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString20() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString21() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString22() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString23() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString24() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString25() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString26() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString27() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString28() As String
-            Return String.Empty
-        End Function
-
-        Friend Shared Function CachedString29() As String
-            Return String.Empty
-        End Function
+        Friend Shared ReadOnly Property CachedString00 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString10 As String = Guid.NewGuid().ToString()
+        Friend Shared ReadOnly Property CachedString07 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString08 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString09 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString11 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString12 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString13 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString14 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString15 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString16 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString17 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString18 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString19 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString20 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString21 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString22 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString23 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString24 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString25 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString26 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString27 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString28 As String = String.Empty
+        Friend Shared ReadOnly Property CachedString29 As String = String.Empty
     End Class
 End Namespace
