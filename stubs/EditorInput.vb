@@ -70,14 +70,11 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Sub
 
         Friend Function Passes(ent As Entity) As Boolean
-            Dim position = 0
-            Dim result = Group(ent, position, "AND")
-            If position <> values.Length Then Throw New Runtime.Exception(Runtime.ErrorStatus.InvalidInput, "Unbalanced filter")
-            Return result
+            Return Group(ent, 0, "AND", False)
         End Function
 
-        ''' <summary>Joins the items from position to the group's closing marker by op.</summary>
-        Private Function Group(ent As Entity, ByRef position As Integer, op As String) As Boolean
+        ''' <summary>Joins the items from position to the group's closing marker, or to the end where not nested, by op.</summary>
+        Private Function Group(ent As Entity, ByRef position As Integer, op As String, nested As Boolean) As Boolean
             Dim result = (op = "AND")
             While position < values.Length
                 Dim item = values(position)
@@ -86,9 +83,9 @@ Namespace Autodesk.AutoCAD.EditorInput
                 Select Case item.TypeCode
                     Case -4
                         Dim marker = CStr(item.Value).ToUpperInvariant()
-                        If marker = op & ">" Then Return result
+                        If nested AndAlso marker = op & ">" Then Return result
                         If marker <> "<AND" AndAlso marker <> "<OR" Then Throw New Runtime.Exception(Runtime.ErrorStatus.InvalidInput, "Bad filter marker " & marker)
-                        pass = Group(ent, position, marker.Substring(1))
+                        pass = Group(ent, position, marker.Substring(1), True)
                     Case 0
                         pass = Matches(DxfName(ent), CStr(item.Value))
                     Case 2
@@ -98,6 +95,7 @@ Namespace Autodesk.AutoCAD.EditorInput
                 End Select
                 result = If(op = "AND", result And pass, result Or pass)
             End While
+            If nested Then Throw New Runtime.Exception(Runtime.ErrorStatus.InvalidInput, "Unbalanced filter")
             Return result
         End Function
 
