@@ -484,7 +484,7 @@ Public Class Commons2
               Dim effName As String = aBlRef.EffectiveName()
               Dim IsOK As Boolean = False
               For Each s As String In wildcardfordeepXstrings
-                If effName Like CType(s, String) Then
+                If effName.ToUpper Like CType(s, String) Then
                   IsOK = True
                   Exit For
                 End If
