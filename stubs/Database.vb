@@ -451,10 +451,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Throw New Runtime.Exception(Runtime.ErrorStatus.UnknownHandle, "Unknown handle " & objHandle.ToString())
         End Function
 
-        ''' <summary>A new drawing whose model space holds a copy of the block's entities.</summary>
+        ''' <summary>A new drawing whose model space holds a copy of the block's entities, with the block's units and annotative state.</summary>
         Public Function Wblock(blockId As ObjectId) As Database
-            Dim result As New Database(True, True) With {.Insunits = Insunits, .AnnotativeDwg = AnnotativeDwg}
-            result.CopyEntities(CType(blockId.Target, BlockTableRecord), CType(result.CurrentSpaceId.Target, BlockTableRecord))
+            Dim block = CType(blockId.Target, BlockTableRecord)
+            Dim result As New Database(True, True) With {.Insunits = block.Units, .AnnotativeDwg = block.Annotative = AnnotativeStates.True}
+            result.CopyEntities(block, CType(result.CurrentSpaceId.Target, BlockTableRecord))
             Return result
         End Function
 
