@@ -277,7 +277,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Public ReadOnly Property IsLayout As Boolean
+        Friend ReadOnly Property IsLayout As Boolean
             Get
                 Return Name.Equals("*Model_Space", StringComparison.OrdinalIgnoreCase) OrElse Name.Equals("*Paper_Space", StringComparison.OrdinalIgnoreCase)
             End Get

@@ -2,7 +2,6 @@
 Namespace Autodesk.AutoCAD.Runtime
 
     Public Enum ErrorStatus
-        OK = 0
         InvalidInput = 3
         KeyNotFound = 52
         UnknownHandle = 63
