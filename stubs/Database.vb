@@ -110,10 +110,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Property XData As ResultBuffer
             Get
-                Return If(_xdata Is Nothing, Nothing, New ResultBuffer(_xdata.AsArray()))
+                Return ResultBuffer.CopyOf(_xdata)
             End Get
             Set(value As ResultBuffer)
-                _xdata = If(value Is Nothing, Nothing, New ResultBuffer(value.AsArray()))
+                _xdata = ResultBuffer.CopyOf(value)
             End Set
         End Property
 
@@ -176,6 +176,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return values.ToArray()
         End Function
 
+        ''' <summary>XData and Xrecord data are kept and handed out as copies.</summary>
+        Friend Shared Function CopyOf(buffer As ResultBuffer) As ResultBuffer
+            Return If(buffer Is Nothing, Nothing, New ResultBuffer(buffer.AsArray()))
+        End Function
+
         Public Function GetEnumerator() As IEnumerator(Of TypedValue) Implements IEnumerable(Of TypedValue).GetEnumerator
             Return values.GetEnumerator()
         End Function
@@ -191,10 +196,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Property Data As ResultBuffer
             Get
-                Return If(_data Is Nothing, Nothing, New ResultBuffer(_data.AsArray()))
+                Return ResultBuffer.CopyOf(_data)
             End Get
             Set(value As ResultBuffer)
-                _data = If(value Is Nothing, Nothing, New ResultBuffer(value.AsArray()))
+                _data = ResultBuffer.CopyOf(value)
             End Set
         End Property
     End Class
