@@ -248,6 +248,7 @@ Public Class AcadBlock
                         Catch ex As Exception
                             ' An error on one attribute is reported and the loop goes on, so
                             ' the reference can hold fewer attributes than the definition.
+                            If FoundAnnotative Then AttRefDef.Annotative = AnnotativeStates.False
                             ThisEditor.WriteMessage(My.Resources.AcadLibBlockError & ex.Message)
                         End Try
 
@@ -341,7 +342,7 @@ Public Class AcadBlock
         Next
         ' The polyline goes into the drawing's current space, not into Block as AddLine does.
         ' An empty list still appends a polyline, with no vertices.
-        drawing.CurSpace(OpenMode.ForRead).AppendEntity(pLine)
+        drawing.CurSpace(OpenMode.ForWrite).AppendEntity(pLine)
         drawing.Transaction.AddNewlyCreatedDBObject(pLine, True)
         ' Return pLine
         Return pLine

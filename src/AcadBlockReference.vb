@@ -75,7 +75,7 @@ Public Class AcadBlockReference
 
       For Each dbO As Adg.DBObject In dbT
          Dim ent As Adg.Entity = DirectCast(dbO, Adg.Entity)
-         Me.dwg.CurSpace(Adg.OpenMode.ForRead).AppendEntity(ent)
+         Me.dwg.CurSpace(Adg.OpenMode.ForWrite).AppendEntity(ent)
          Me.dwg.Transaction.AddNewlyCreatedDBObject(dbO, True)
       Next
 

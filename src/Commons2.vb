@@ -217,8 +217,8 @@ Public Class Commons2
         _SysVarNames = New List(Of String)
         _SysVarValues = New List(Of Object)
       End If
-      ' A variable set twice is recorded twice. ReSetVars restores in recorded order, so the value
-      ' left is the one captured by the later call.
+      ' A variable set twice is recorded twice. ReSetVars restores in reverse order, so the value
+      ' left is the one captured by the first call.
       _SysVarNames.Add(Varname)
       _SysVarValues.Add(pSysVarValue)
     Catch
@@ -226,14 +226,12 @@ Public Class Commons2
   End Sub
   Public Shared Sub ReSetVars()
     If _SysVarNames IsNot Nothing Then
-      Dim i As Integer
-      For Each name As String In _SysVarNames
+      For i As Integer = _SysVarNames.Count - 1 To 0 Step -1
         Try
           Dim pSysVarValue As Object = _SysVarValues(i)
-          Application.SetSystemVariable(name, pSysVarValue)
+          Application.SetSystemVariable(_SysVarNames(i), pSysVarValue)
         Catch
         End Try
-        i += 1
       Next
       ' The lists are cleared even when some restores failed, so those values can't be restored
       ' later.
@@ -328,8 +326,9 @@ Public Class Commons2
           If UpdateAllBlockReferences Then Commons2.UpdateAllBlockReferences(DestinationData, BlIDs)
         Catch ex As System.Exception
           Throw New Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.InvalidInput, StringTable.CachedString21() & ex.Message)
+        Finally
+          If db IsNot Nothing Then db.Dispose()
         End Try
-        If db IsNot Nothing Then db.Dispose()
       End Using
       Tr2.Commit()
       Return BlIDs
@@ -364,46 +363,49 @@ Public Class Commons2
         If doc IsNot Nothing Then
           docLock = doc.LockDocument()
         End If
-        ' Throws when the file name is not a valid symbol name, before anything is inserted.
-        Autodesk.AutoCAD.DatabaseServices.SymbolUtilityServices.ValidateSymbolName(BlName, False)
-        Using Tr2 As Transaction = hostDB.TransactionManager.StartTransaction
-          Dim BtSource As Autodesk.AutoCAD.DatabaseServices.BlockTable = Tr2.GetObject(hostDB.BlockTableId, OpenMode.ForRead)
-          If BtSource.Has(BlName) Then
-            If RenameIfDwgHasBlockOfSimilarName Then
-              ' The counter is incremented before first use, so renamed blocks get suffix 2, 3 and
-              ' so on, until one is free in the source drawing.
-              Dim i As Integer = 1
-              Dim Obj As ObjectId = BtSource(BlName)
-              Dim BtrSource As BlockTableRecord = Tr2.GetObject(Obj, OpenMode.ForWrite)
-              Dim newName As String
-              Do
-                i += 1
-                newName = BlName & StringTable.CachedString25() & i.ToString
-              Loop While BtSource.Has(newName)
-              BtrSource.Name = newName
-            Else
-              Throw New System.Exception(StringTable.CachedString26() & BlName)
+        ' The side database is disposed, or the document's lock released, however the insert ends.
+        Try
+          ' Throws when the file name is not a valid symbol name, before anything is inserted.
+          Autodesk.AutoCAD.DatabaseServices.SymbolUtilityServices.ValidateSymbolName(BlName, False)
+          Using Tr2 As Transaction = hostDB.TransactionManager.StartTransaction
+            Dim BtSource As Autodesk.AutoCAD.DatabaseServices.BlockTable = Tr2.GetObject(hostDB.BlockTableId, OpenMode.ForRead)
+            If BtSource.Has(BlName) Then
+              If RenameIfDwgHasBlockOfSimilarName Then
+                ' The counter is incremented before first use, so renamed blocks get suffix 2, 3 and
+                ' so on, until one is free in the source drawing.
+                Dim i As Integer = 1
+                Dim Obj As ObjectId = BtSource(BlName)
+                Dim BtrSource As BlockTableRecord = Tr2.GetObject(Obj, OpenMode.ForWrite)
+                Dim newName As String
+                Do
+                  i += 1
+                  newName = BlName & StringTable.CachedString25() & i.ToString
+                Loop While BtSource.Has(newName)
+                BtrSource.Name = newName
+              Else
+                Throw New System.Exception(StringTable.CachedString26() & BlName)
+              End If
             End If
-          End If
-          Try
-            newBtrID = DestData.Insert(BlName, hostDB, True) 'note that the ID of old Btr has changed
-            Dim Btr As BlockTableRecord = Tr.GetObject(newBtrID, OpenMode.ForWrite)
-            Btr.Units = hostDB.Insunits
-            If hostDB.AnnotativeDwg Then
-              Btr.Annotative = AnnotativeStates.True
-            Else
-              Btr.Annotative = AnnotativeStates.False
-            End If
-          Catch ex As Autodesk.AutoCAD.Runtime.Exception
+            Try
+              newBtrID = DestData.Insert(BlName, hostDB, True) 'note that the ID of old Btr has changed
+              Dim Btr As BlockTableRecord = Tr.GetObject(newBtrID, OpenMode.ForWrite)
+              Btr.Units = hostDB.Insunits
+              If hostDB.AnnotativeDwg Then
+                Btr.Annotative = AnnotativeStates.True
+              Else
+                Btr.Annotative = AnnotativeStates.False
+              End If
+            Catch ex As Autodesk.AutoCAD.Runtime.Exception
+              Throw New System.Exception(StringTable.CachedString27() + BlName)
+            End Try
+          End Using
+        Finally
+          If doc Is Nothing Then
             hostDB.Dispose()
-            Throw New System.Exception(StringTable.CachedString27() + BlName)
-          End Try
-        End Using
-        If doc Is Nothing Then
-          hostDB.Dispose()
-        Else
-          docLock.Dispose()
-        End If
+          Else
+            docLock.Dispose()
+          End If
+        End Try
         If UpdateAllBlockReferences Then Commons2.UpdateAllBlockReferences(DestData, newBtrID)
       Else 'Bt.Has(BlName) = True
         newBtrID = Bt(BlName) : End If

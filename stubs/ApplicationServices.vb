@@ -6,20 +6,30 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Public ReadOnly Property Database As Database
         Public ReadOnly Property Editor As Editor
         Public ReadOnly Property Name As String
+        ''' <summary>Raised by LockDocument and lowered when its lock is disposed, so that a caller can see it.</summary>
+        Public ReadOnly Property Locks As Integer
 
         Friend Sub New(name As String, data As Database)
             Me.Name = name : Database = data : Editor = New Editor(Me)
         End Sub
 
         Public Function LockDocument() As DocumentLock
-            Return New DocumentLock()
+            _Locks += 1
+            Return New DocumentLock(Sub() _Locks -= 1)
         End Function
     End Class
 
     Public Class DocumentLock
         Implements IDisposable
+        Private release As Action
+
+        Friend Sub New(release As Action)
+            Me.release = release
+        End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            If release IsNot Nothing Then release()
+            release = Nothing
         End Sub
     End Class
 

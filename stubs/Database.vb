@@ -1,6 +1,7 @@
 ' Stands in for AutoCAD's API (Autodesk.AutoCAD.DatabaseServices) so that this library runs without AutoCAD:
 ' the drawing database, its objects, ids and objectsByHandle, tables, dictionaries and transactions.
-' Open modes are not tracked, and a transaction disposed without Commit keeps its changes.
+' An object is open in the mode that it was last opened, upgraded or downgraded to, and a new one is open for write;
+' only AppendEntity checks it. A transaction disposed without Commit keeps its changes.
 Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Enum OpenMode
@@ -101,6 +102,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property OwnerId As ObjectId
         Public ReadOnly Property IsErased As Boolean
         Public Property Annotative As AnnotativeStates = AnnotativeStates.False
+        Friend IsWriteEnabled As Boolean = True
 
         Public ReadOnly Property ObjectId As ObjectId
             Get
@@ -118,9 +120,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         Public Sub UpgradeOpen()
+            IsWriteEnabled = True
         End Sub
 
         Public Sub DowngradeOpen()
+            IsWriteEnabled = False
         End Sub
 
         Public Sub [Erase]()
@@ -295,6 +299,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         Public Function AppendEntity(entity As Entity) As ObjectId
+            If Not IsWriteEnabled Then Throw New Runtime.Exception(Runtime.ErrorStatus.NotOpenForWrite, "Not open for write: " & Name)
+            Return Append(entity)
+        End Function
+
+        ''' <summary>What the host appends itself, where it opens the record for write on its own.</summary>
+        Friend Function Append(entity As Entity) As ObjectId
             Database.AddObject(entity, ObjectId)
             Items.Add(entity)
             Return entity.ObjectId
@@ -381,6 +391,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean, forceOpenOnLockedLayer As Boolean) As DBObject
             If id.IsNull Then Throw New Runtime.Exception(Runtime.ErrorStatus.NullObjectId, "Null object id")
             If id.IsErased AndAlso Not openErased Then Throw New Runtime.Exception(Runtime.ErrorStatus.WasErased, "Object was erased")
+            id.Target.IsWriteEnabled = (mode = OpenMode.ForWrite)
             Return id.Target
         End Function
 
@@ -494,7 +505,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                     End If
                     CType(entCopy, BlockReference).BlockTableRecord = Blocks(definition.Name)
                 End If
-                target.AppendEntity(entCopy)
+                target.Append(entCopy)
                 If reference IsNot Nothing Then
                     For Each att In reference.AttributeCollection.Items.Where(Function(a) Not a.IsErased)
                         CType(entCopy, BlockReference).AttributeCollection.AppendAttribute(CType(att.Copy(), AttributeReference))

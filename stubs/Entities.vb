@@ -293,7 +293,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim entitySet As New DBObjectCollection()
             Explode(entitySet)
             For Each ent As Entity In entitySet
-                CType(OwnerId.Target, BlockTableRecord).AppendEntity(ent)
+                CType(OwnerId.Target, BlockTableRecord).Append(ent)
             Next
         End Sub
 

@@ -4,6 +4,7 @@ Namespace Autodesk.AutoCAD.Runtime
     Public Enum ErrorStatus
         InvalidInput = 3
         KeyNotFound = 52
+        NotOpenForWrite = 62
         UnknownHandle = 63
         WasErased = 84
         InvalidSymbolTableName = 101

@@ -38,8 +38,9 @@ Public Class ImportTests
         Assert.Equal(block.ObjectId, import("Missing/Door.txt", True, False))
         Assert.ThrowsAny(Of Exception)(Sub() import("Missing.txt", False, False))
         Assert.ThrowsAny(Of Exception)(Sub() import(DrawingFile("Bad.txt", "CIRCLE 0,0 1"), False, False))
-        Assert.ThrowsAny(Of Exception)(Sub() import(DrawingFile("a;b.txt", "LINE 0,0 1,0"), False, False))
-        Assert.False(dwg.Blocks(OpenMode.ForRead).Has("a;b"))
+        Dim badName = Application.DocumentManager.Open(DrawingFile("a;b.txt", "LINE 0,0 1,0"), False)
+        Assert.ThrowsAny(Of Exception)(Sub() import(badName.Name, False, False))
+        Assert.Equal((False, 0), (dwg.Blocks(OpenMode.ForRead).Has("a;b"), badName.Locks))
         Dim wall = DrawingFile("Wall.txt", "LINE 0,0 1,0")
         Application.DocumentManager.Open(wall, False).Database.Insunits = UnitsValue.Feet
         Assert.Equal(UnitsValue.Feet, CType(dwg.Transaction.GetObject(import(wall, False, False), OpenMode.ForRead), BlockTableRecord).Units)
