@@ -25,7 +25,7 @@ Public Class AcadBlock
         If Block.IsAnonymous Then
             Dim res As ResultBuffer = Nothing
             Dim bFound As Boolean
-            Dim nHandLow As Integer
+            Dim nTypeCode As Integer
             Dim hHandle As Handle
             res = Block.XData
             If res Is Nothing Then
@@ -35,10 +35,10 @@ Public Class AcadBlock
                 ' starts a new group. bFound marks whether the current group belongs to one of
                 ' the two resource application names.
                 For Each element As TypedValue In res
-                    nHandLow = element.TypeCode
+                    nTypeCode = element.TypeCode
                     ' bFound is reset at every 1001 entry, so a 1005 handle counts only inside
                     ' the group of a matching application.
-                    If nHandLow = 1001 Then
+                    If nTypeCode = 1001 Then
                         If element.Value = My.Resources.AcadLibXAppName OrElse element.Value = My.Resources.AcadLibOXXAppName Then
                             bFound = True
                         Else
@@ -46,7 +46,7 @@ Public Class AcadBlock
                         End If
                     End If
                     ' The first handle resource after the Data application
-                    If bFound And nHandLow = 1005 Then
+                    If bFound And nTypeCode = 1005 Then
                         hHandle = New Handle(My.Resources.AcadLibLargeHandValue & element.Value)
                         Dim owner As ObjectId
                         Try
@@ -137,7 +137,7 @@ Public Class AcadBlock
             Dim acBlkRef As BlockReference
             ' Get a reference to the blocks table
             Dim acBlkTbl As BlockTable = Drawing.Blocks(OpenMode.ForWrite)
-            Dim AttbId As ObjectId
+            Dim blockDefId As ObjectId
             Dim FileName As String
             ' Lookup order: the exact name, then the name without path and extension (for
             ' example "Door.dwg" becomes "Door"), then an import from the file.
@@ -150,21 +150,21 @@ Public Class AcadBlock
                 BlockName = System.IO.Path.GetFileNameWithoutExtension(FileName)
                 If acBlkTbl.Has(BlockName) = False Then
                     ' We need to import this block in the target dwg
-                    AttbId = ImportBlock(FileName, Database, True, False, RenameIfDwgHasBlockOfSimilarName)
+                    blockDefId = ImportBlock(FileName, Database, True, False, RenameIfDwgHasBlockOfSimilarName)
                 Else
                     ' Block yet imported, get the objectId
-                    AttbId = acBlkTbl(BlockName)
+                    blockDefId = acBlkTbl(BlockName)
                 End If
             Else
-                AttbId = acBlkTbl(BlockName)
+                blockDefId = acBlkTbl(BlockName)
             End If
             ' Open the container block for write
             Me.Block.UpgradeOpen()
             ' This is the definition being inserted. Its Annotative state and its attribute
             ' definitions drive everything below.
-            Dim attbRef As BlockTableRecord = Transaction.GetObject(AttbId, OpenMode.ForRead)
+            Dim blockDef As BlockTableRecord = Transaction.GetObject(blockDefId, OpenMode.ForRead)
             ' create the block reference
-            acBlkRef = New BlockReference(New Point3d(insP(0), insP(1), insP(2)), AttbId)
+            acBlkRef = New BlockReference(New Point3d(insP(0), insP(1), insP(2)), blockDefId)
             ' Rotation is in radians, like every AutoCAD angle.
             acBlkRef.Rotation = rotation
             ' Rotation and scale are set before the attributes are built, because
@@ -176,12 +176,12 @@ Public Class AcadBlock
             Block.AppendEntity(acBlkRef)
             ' The reference is appended and registered before any attribute is added to its
             ' collection.
-            transaction.AddNewlyCreatedDBObject(acBlkRef, True)
+            Transaction.AddNewlyCreatedDBObject(acBlkRef, True)
             acBlkRef.UpgradeOpen()
             Try
                 ' The current annotation scale is added only when the definition is not
                 ' annotative. A failure here is ignored and the insertion goes on.
-                If attbRef.Annotative = AnnotativeStates.False Then
+                If blockDef.Annotative = AnnotativeStates.False Then
                     ' ANNOTATIVE MASTER BLOCK MUST TO BOTH ADD THE CONTEXT AND MUST SET THE ANNOTATIVE WHEN APPENDED TO THE CONTAINER MODEL OR LAYOUT TO BE INSERTED
                     ' IT HAS NO EFFECT ON ADDED
                     acBlkRef.AddContext(OContex.CurrentContext)
@@ -191,7 +191,7 @@ Public Class AcadBlock
             ' Reset for each non-constant attribute, to true only when this code made the
             ' definition annotative.
             Dim FoundAnnotative As Boolean = False
-            For Each AttId In attbRef
+            For Each AttId In blockDef
                 Dim AttRefDef As AttributeDefinition = TryCast(Transaction.GetObject(AttId, OpenMode.ForRead), AttributeDefinition)
                 ' ----------------------------------------------------------------
                 ' Add an attribute reference and set
@@ -201,7 +201,7 @@ Public Class AcadBlock
                     ' Constant attributes get no reference. Their value stays in the
                     ' definition.
                     If AttRefDef.Constant = False Then
-                        Dim attbRef2 As New AttributeReference
+                        Dim attRef As New AttributeReference
                         ' The definition is made annotative only for the moment the reference
                         ' is created from it.
                         If AttRefDef.Annotative = AnnotativeStates.False Then
@@ -215,15 +215,15 @@ Public Class AcadBlock
                         Try
                             ' Maps the definition into place using the reference's insertion
                             ' point, scale and rotation.
-                            attbRef2.SetAttributeFromBlock(AttRefDef, acBlkRef.BlockTransform)
-                            acBlkRef.AttributeCollection.AppendAttribute(attbRef2)
-                            Transaction.AddNewlyCreatedDBObject(attbRef2, True)
-                            attbRef2.UpgradeOpen()
+                            attRef.SetAttributeFromBlock(AttRefDef, acBlkRef.BlockTransform)
+                            acBlkRef.AttributeCollection.AppendAttribute(attRef)
+                            Transaction.AddNewlyCreatedDBObject(attRef, True)
+                            attRef.UpgradeOpen()
                             If FoundAnnotative Then
                                 ' Adds the current scale context to the Attribute
                                 ' and sets back the Definition
-                                attbRef2.Annotative = AnnotativeStates.False
-                                attbRef2.AddContext(OContex.CurrentContext)
+                                attRef.Annotative = AnnotativeStates.False
+                                attRef.AddContext(OContex.CurrentContext)
                                 ' Runs only after the reference has been created from the
                                 ' definition, so it must stay after SetAttributeFromBlock.
                                 AttRefDef.Annotative = AnnotativeStates.False
@@ -231,18 +231,18 @@ Public Class AcadBlock
                             ' The MText adjustment runs when the definition was made
                             ' annotative here, or when the whole block definition is not
                             ' annotative.
-                            If FoundAnnotative Or (attbRef.Annotative = AnnotativeStates.False) Then
-                                If attbRef2.IsMTextAttribute Then
+                            If FoundAnnotative Or (blockDef.Annotative = AnnotativeStates.False) Then
+                                If attRef.IsMTextAttribute Then
                                     ' PATCH EXTERNAL MASTER BLOCK IS ANNOTATIVE THAT HERE IS ANONYMOUS
-                                    Dim mtx As MText = attbRef2.MTextAttribute
+                                    Dim mtx As MText = attRef.MTextAttribute
                                     ' Places the multiline text at the attribute's transformed
                                     ' position.
-                                    mtx.Location = attbRef2.Position
+                                    mtx.Location = attRef.Position
                                     If FoundAnnotative Then
                                         mtx.Annotative = AnnotativeStates.False
                                         mtx.AddContext(OContex.CurrentContext)
                                     End If
-                                    attbRef2.MTextAttribute = mtx
+                                    attRef.MTextAttribute = mtx
                                 End If
                             End If
                         Catch ex As Exception
@@ -342,8 +342,8 @@ Public Class AcadBlock
         Next
         ' The polyline goes into the drawing's current space, not into Block as AddLine does.
         ' An empty list still appends a polyline, with no vertices.
-        drawing.CurSpace(OpenMode.ForWrite).AppendEntity(pLine)
-        drawing.Transaction.AddNewlyCreatedDBObject(pLine, True)
+        Drawing.CurSpace(OpenMode.ForWrite).AppendEntity(pLine)
+        Drawing.Transaction.AddNewlyCreatedDBObject(pLine, True)
         ' Return pLine
         Return pLine
     End Function

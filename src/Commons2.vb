@@ -245,12 +245,12 @@ Public Class Commons2
   ''' </summary>
   Public Shared Function ToWCS(po As Point3d) As Point3d
     Dim acEditor As Editor = Commons1.ThisEditor()
-    Dim wcs2ucs As Matrix3d = acEditor.CurrentUserCoordinateSystem
-    Return po.TransformBy(wcs2ucs) 'return by default the wcs!
+    Dim ucs2wcs As Matrix3d = acEditor.CurrentUserCoordinateSystem
+    Return po.TransformBy(ucs2wcs) 'return by default the wcs!
   End Function
   Public Shared Function ToUCS(po As Point3d) As Point3d
-    Dim ucs2ucx As Matrix3d = Commons1.ThisEditor().CurrentUserCoordinateSystem.Inverse
-    Return po.TransformBy(ucs2ucx) ' return by definition the UCS!
+    Dim wcs2ucs As Matrix3d = Commons1.ThisEditor().CurrentUserCoordinateSystem.Inverse
+    Return po.TransformBy(wcs2ucs) ' return by definition the UCS!
   End Function
   Public Shared Function ToWCS(poList As List(Of Point3d)) As List(Of Point3d)
     Dim new_poList As New List(Of Point3d)
