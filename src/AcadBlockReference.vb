@@ -67,8 +67,7 @@ Public Class AcadBlockReference
       ' Explode puts new entities, not yet in the database, into dbT. Each is appended to the
       ' current space and registered with the transaction so it is committed with it.
       Bref.Explode(dbT)
-      If NoErase Then
-      Else
+      If Not NoErase Then
          Bref.UpgradeOpen()
          Bref.Erase()
       End If
@@ -135,8 +134,7 @@ Public Class AcadBlockReference
 
       For Each dynProp As Adg.DynamicBlockReferenceProperty In dynProps
          If dynProp.PropertyName.ToUpper = PropName Then
-            If NewValue Is Nothing Then
-            Else
+            If NewValue IsNot Nothing Then
                Try
                   Bref.UpgradeOpen()
                Catch
@@ -179,8 +177,7 @@ Public Class AcadBlockReference
       If AttIdList.Count = 0 Then Return Nothing
       Dim AttId As Adg.ObjectId = AttIdList(0)
 
-      Dim attText As String = DirectCast(DirectCast(Transaction.GetObject(AttId, Adg.OpenMode.ForRead), Adg.AttributeReference), Adg.DBText).TextString
-      Return attText
+      Return DirectCast(Transaction.GetObject(AttId, Adg.OpenMode.ForRead), Adg.AttributeReference).TextString
 
    End Function
 
@@ -196,8 +193,7 @@ Public Class AcadBlockReference
       Dim AttId As Adg.ObjectId
       Dim attRef As Adg.AttributeReference = Nothing
 
-      For Each entId As Adg.ObjectId In Bref.AttributeCollection 'Bref.AttributeCollection() returns the object ids of the contained attributes.   
-         AttId = entId
+      For Each AttId In Bref.AttributeCollection 'Bref.AttributeCollection() returns the object ids of the contained attributes.   
          If AttId.IsErased Then Continue For
          'Inner try block in case the BRef has just been converted from Static to Dynamic
          Try
@@ -216,12 +212,10 @@ Public Class AcadBlockReference
 
          If looksLike Then
             attIdList.Add(AttId)
-            If IsNothing(NewValue) Then
-            Else
-               Dim dbT = DirectCast(attRef, Adg.DBText)
+            If NewValue IsNot Nothing Then
                ' Fields are converted to plain text before the new text is written.
                If attRef.HasFields Then attRef.ConvertFieldToText()
-               dbT.TextString = NewValue
+               attRef.TextString = NewValue
             End If
          End If
 

@@ -32,7 +32,7 @@ Public Class Commons2
     End Try
     Dim path As String = GetAssociatedSheetSetPath(Application.DocumentManager.MdiActiveDocument.Database, setnewpath)
     If path Is Nothing Then
-      Return New TypedValue((LispDataType.Nil))
+      Return New TypedValue(LispDataType.Nil)
     Else
       Return New TypedValue(LispDataType.Text, path)
     End If
@@ -159,7 +159,6 @@ Public Class Commons2
     Return arTypeValues
   End Function
   Public Shared Function SelectBlockRefs(mDwg As AcadDrawing, prompt As String, includedlockedlayers As Boolean, ParamArray bnamewildcards() As String) As SelectionSet
-    Dim listBlNamesInGrRef As New List(Of String)
     Dim arTypeValues(-1) As TypedValue
     ' With more than one wildcard, the groups for each name are wrapped in one outer marker pair.
     ' A single name gets no wrapper.
@@ -200,10 +199,8 @@ Public Class Commons2
     End Try
   End Function
   Public Shared Function Handent(handle As Handle, Adwg As AcadDrawing) As ObjectId
-    Dim objId As ObjectId
     Try
-      objId = Adwg.Database.GetObjectId(False, handle, 0)
-      Return objId
+      Return Adwg.Database.GetObjectId(False, handle, 0)
     Catch ex As System.Exception
       ' Nothing in an ObjectId function gives the default value, ObjectId.Null.
       Return Nothing
@@ -228,8 +225,7 @@ Public Class Commons2
     If _SysVarNames IsNot Nothing Then
       For i As Integer = _SysVarNames.Count - 1 To 0 Step -1
         Try
-          Dim pSysVarValue As Object = _SysVarValues(i)
-          Application.SetSystemVariable(_SysVarNames(i), pSysVarValue)
+          Application.SetSystemVariable(_SysVarNames(i), _SysVarValues(i))
         Catch
         End Try
       Next
@@ -254,19 +250,15 @@ Public Class Commons2
   End Function
   Public Shared Function ToWCS(poList As List(Of Point3d)) As List(Of Point3d)
     Dim new_poList As New List(Of Point3d)
-    Dim transPo As Point3d
     For Each Po As Point3d In poList
-      transPo = ToWCS(Po)
-      new_poList.Add(transPo)
+      new_poList.Add(ToWCS(Po))
     Next
     Return new_poList
   End Function
   Public Shared Function ToUCS(poList As List(Of Point3d)) As List(Of Point3d)
     Dim new_poList As New List(Of Point3d)
-    Dim transPo As Point3d
     For Each Po As Point3d In poList
-      transPo = ToUCS(Po)
-      new_poList.Add(transPo)
+      new_poList.Add(ToUCS(Po))
     Next
     Return new_poList
   End Function
@@ -437,7 +429,6 @@ Public Class Commons2
       BTRObjCount += 1
     Next
 
-    Dim Nested As Long
     wildcardfordeepX = wildcardfordeepX.ToUpper
     Dim wildcardfordeepXstrings() As String = wildcardfordeepX.Split(";"c)
 
@@ -469,7 +460,6 @@ Public Class Commons2
     Dim nestedBrList As New List(Of BlockReference)
     Dim objColl As New ObjectIdCollection
     For Each id In bt
-      Nested += 1
       Dim ent As Entity
       If ok Then
         ent = mDwg.Transaction.GetObject(id, OpenMode.ForRead)
@@ -486,7 +476,7 @@ Public Class Commons2
               Dim effName As String = aBlRef.EffectiveName()
               Dim IsOK As Boolean = False
               For Each s As String In wildcardfordeepXstrings
-                If effName.ToUpper Like CType(s, String) Then
+                If effName.ToUpper Like s Then
                   IsOK = True
                   Exit For
                 End If
